@@ -48,8 +48,8 @@ Public Class etcController
         Else
             objResp = request.CreateResponse(HttpStatusCode.Unauthorized)
         End If
-        ' The XML is attached whatever the status, as long as the parser produced some; an empty
-        ' string leaves the response without a body.
+        ' The reply XML is attached when the parser built one; an empty string leaves the response
+        ' without a body.
         If xml.Length > 0 Then
             objResp.Content = New StringContent(xml, System.Text.Encoding.UTF8, "application/xml")
         End If
@@ -140,6 +140,7 @@ Public Class etcController
             xmlDoc.Load(request.Content.ReadAsStreamAsync().Result)
             ' The body is only logged; no parser runs and nothing is stored.
             Constants.WriteLogFile("----SyncTime: " + xmlDoc.OuterXml())
+            ok = True
         Catch ex As Exception
             Constants.WriteLogFile(ex.ToString & " -- GW8WEG1S1DG7")
         End Try

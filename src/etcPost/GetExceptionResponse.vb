@@ -16,11 +16,11 @@ Public Class GetExceptionResponse
             Dim head = tag.ChildNodes.Item(0)
             Dim txn = tag.ChildNodes.Item(1)
             Dim notify = txn.ChildNodes.Item(0)
-            msgId = head.Attributes.Item("msgId").Value
-            ts = Convert.ToDateTime(head.Attributes.Item("ts").Value)
-            transId = txn.Attributes.Item("id").Value
-            result = notify.Attributes.Item("result").Value
-            errCode = notify.Attributes.Item("errCode").Value
+            msgId = head.Attributes.ItemOf("msgId").Value
+            ts = Convert.ToDateTime(head.Attributes.ItemOf("ts").Value)
+            transId = txn.Attributes.ItemOf("id").Value
+            result = notify.Attributes.ItemOf("result").Value
+            errCode = notify.Attributes.ItemOf("errCode").Value
             If Not XmlDataProcess.VerifyXmlData(xmlDoc, "RespGetExceptionList", msgId, ts, result, transId, errCode) Then Return False 'If any error found return false
             If Not result = "SUCCESS" Then
                 Return True
@@ -31,7 +31,7 @@ Public Class GetExceptionResponse
             ' Each tag is stored in its own call. A failure midway leaves the earlier rows stored
             ' and still returns False.
             For Each objNode As XmlNode In getExceptionTags.ChildNodes
-                tagId = objNode.Attributes.Item("tagId").Value
+                tagId = objNode.Attributes.ItemOf("tagId").Value
                 Constants.DAL.ExecuteSQL("etc_api_Resp_Exception", 0,
                            Constants.DAL.GetSqlParam("@msgId", SqlDbType.VarChar, 50, msgId),
                            Constants.DAL.GetSqlParam("@transId", SqlDbType.VarChar, 50, transId),

@@ -16,11 +16,11 @@ Public Class HeartbeatResponse
             Dim head = tag.ChildNodes.Item(0)
             Dim txn = tag.ChildNodes.Item(1)
             Dim notify = txn.ChildNodes.Item(0)
-            msgId = head.Attributes.Item("msgId").Value
-            ts = Convert.ToDateTime(head.Attributes.Item("ts").Value)
-            transId = txn.Attributes.Item("id").Value
-            result = notify.Attributes.Item("result").Value
-            errCode = notify.Attributes.Item("errCode").Value
+            msgId = head.Attributes.ItemOf("msgId").Value
+            ts = Convert.ToDateTime(head.Attributes.ItemOf("ts").Value)
+            transId = txn.Attributes.ItemOf("id").Value
+            result = notify.Attributes.ItemOf("result").Value
+            errCode = notify.Attributes.ItemOf("errCode").Value
             If Not XmlDataProcess.VerifyXmlData(xmlDoc, "TollplazaHbeatResp", msgId, ts, result, transId, errCode) Then Return False 'If any error found return false
             If Not result = "SUCCESS" Then
                 Return True

@@ -6,7 +6,7 @@ Public Class Notification
     ''' <summary>
     ''' Parses a tag notification, stores the vehicle details, and on success builds a
     ''' ReqListParticipant reply into returnString. returnString stays unchanged when the result is
-    ''' neither SUCCESS nor ACCEPTED, or when processing fails.
+    ''' neither SUCCESS nor ACCEPTED, or when processing fails, which alone returns False.
     ''' </summary>
     Public Shared Function GetData(ByVal xmlDoc As XmlDocument, ByRef returnString As String) As Boolean
         Try
@@ -19,13 +19,13 @@ Public Class Notification
             Dim head = tag.SelectSingleNode("Head")
             Dim txn = tag.SelectSingleNode("Txn")
             Dim notify = tag.SelectSingleNode("Notify")
-            msgId = head.Attributes.Item("msgId").Value
-            ts = Convert.ToDateTime(head.Attributes.Item("ts").Value)
-            transId = txn.Attributes.Item("id").Value
-            result = notify.Attributes.Item("result").Value
+            msgId = head.Attributes.ItemOf("msgId").Value
+            ts = Convert.ToDateTime(head.Attributes.ItemOf("ts").Value)
+            transId = txn.Attributes.ItemOf("id").Value
+            result = notify.Attributes.ItemOf("result").Value
             ' This message type carries its error code under a different attribute name than the
             ' other responses.
-            errCode = notify.Attributes.Item("NPCIErrCode").Value
+            errCode = notify.Attributes.ItemOf("NPCIErrCode").Value
             If Not XmlDataProcess.VerifyXmlData(xmlDoc, "Notification", msgId, ts, result, transId, errCode) Then Return False 'If any error found return false
             ' ACCEPTED counts as success here too. Any other verified result skips storage and the
             ' reply.
@@ -35,7 +35,7 @@ Public Class Notification
             Dim Vehicle = notify.SelectSingleNode("Vehicle")
             Dim VehicleDetails = Vehicle.SelectSingleNode("VehicleDetails")
 
-            tagId = Vehicle.Attributes.Item("tagId").Value
+            tagId = Vehicle.Attributes.ItemOf("tagId").Value
             ' Each value is looked up among the VehicleDetails children by their name attribute.
             vehicleClass = XmlDataProcess.GetValueFromSameNodes(VehicleDetails, "name", "VEHICLECLASS")
             regNumber = XmlDataProcess.GetValueFromSameNodes(VehicleDetails, "name", "REGNUMBER")
@@ -84,6 +84,7 @@ Public Class Notification
                     returnString = respDoc.ToString
                 End With
             End Using
+            Return True
         Catch ex As Exception
             Constants.WriteLogFile(ex.ToString & " -- Notification")
             Constants.WriteLogFile(" ------ Error in data: " & xmlDoc.OuterXml)

@@ -13,13 +13,13 @@ Public Class QueryExceptionResponse
             Dim head = tag.ChildNodes.Item(0)
             Dim txn = tag.ChildNodes.Item(1)
             Dim notify = txn.ChildNodes.Item(0)
-            msgId = head.Attributes.Item("msgId").Value
-            ts = Convert.ToDateTime(head.Attributes.Item("ts").Value)
-            transId = txn.Attributes.Item("id").Value
-            result = notify.Attributes.Item("result").Value
+            msgId = head.Attributes.ItemOf("msgId").Value
+            ts = Convert.ToDateTime(head.Attributes.ItemOf("ts").Value)
+            transId = txn.Attributes.ItemOf("id").Value
+            result = notify.Attributes.ItemOf("result").Value
             ' This message type carries its error code in respCode.
-            errCode = notify.Attributes.Item("respCode").Value
-            totalTagsInMsg = notify.Attributes.Item("totalTagsInMsg").Value
+            errCode = notify.Attributes.ItemOf("respCode").Value
+            totalTagsInMsg = notify.Attributes.ItemOf("totalTagsInMsg").Value
             If Not XmlDataProcess.VerifyXmlData(xmlDoc, "RespQueryExceptionList", msgId, ts, result, transId, errCode) Then Return False 'If any error found return false
             If Not result = "SUCCESS" Then
                 Return True
@@ -43,10 +43,10 @@ Public Class QueryExceptionResponse
                     For Each objChildNode As XmlNode In objNode.ChildNodes
 
                         recIDc = recIDc + 1
-                        dtRecords.Rows.Add(New Object() {recIDc, objChildNode.Attributes.Item("tagId").Value,
-                                                        objChildNode.Attributes.Item("op").Value,
-                                                        objChildNode.Attributes.Item("updatedTime").Value,
-                                                        objNode.Attributes.Item("desc").Value
+                        dtRecords.Rows.Add(New Object() {recIDc, objChildNode.Attributes.ItemOf("tagId").Value,
+                                                        objChildNode.Attributes.ItemOf("op").Value,
+                                                        objChildNode.Attributes.ItemOf("updatedTime").Value,
+                                                        objNode.Attributes.ItemOf("desc").Value
                                                         })
                     Next
                 Next

@@ -1,0 +1,1 @@
+<%@ Application Inherits="dalsaNix.Global_asax" Language="C#" %>
