@@ -9,7 +9,7 @@ FCGI_PORT=${FCGI_PORT:-9080}
 SQL_PORT=14330 # the port in the connection string of src/App.Config
 
 if [ ! -f src/bin/dalsaNix.dll ] || [ ! -f stubs/SqlServer/bin/SqlServer.exe ] ||
-  [ -n "$(find src stubs -name '*.vb*' \( -newer src/bin/dalsaNix.dll -o -newer stubs/SqlServer/bin/SqlServer.exe \) -print -quit)" ]; then
+  [ -n "$(find src stubs \( -name bin -o -name obj \) -prune -o -name '*.vb*' \( -newer src/bin/dalsaNix.dll -o -newer stubs/SqlServer/bin/SqlServer.exe \) -print -quit)" ]; then
   dotnet build src/dalsaNix.vbproj
   dotnet build stubs/SqlServer/SqlServer.vbproj
 fi
