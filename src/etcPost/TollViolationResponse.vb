@@ -4,28 +4,11 @@ Namespace etcPost
 Public Class TollViolationResponse
 
     ''' <summary>
-    ''' Validates a toll violation response; VerifyXmlData saves it and records its result, and nothing else is
-    ''' stored. Verification failure or malformed XML returns False.
+    ''' Validates a toll violation response, root etc:RespTollViolation, as ResponsePay does a pay
+    ''' response.
     ''' </summary>
     Public Shared Function GetData(ByVal xmlDoc As XmlDocument) As Boolean
-        Try
-            Dim msgId, ts, transId, result, errCode As Object
-            Dim tag As XmlNode = xmlDoc.GetElementsByTagName("etc:RespTollViolation").Item(0)
-            ' Children are read by position, so Head must come before Txn.
-            Dim head = tag.ChildNodes.Item(0)
-            Dim txn = tag.ChildNodes.Item(1)
-            Dim resp = txn.ChildNodes.Item(0)
-            msgId = head.Attributes.ItemOf("msgId").Value
-            ts = Convert.ToDateTime(head.Attributes.ItemOf("ts").Value)
-            transId = txn.Attributes.ItemOf("id").Value
-            result = resp.Attributes.ItemOf("result").Value
-            errCode = resp.Attributes.ItemOf("errCode").Value
-            Return XmlDataProcess.VerifyXmlData(xmlDoc, "RespTollViolation", msgId, ts, result, transId, errCode)
-        Catch ex As Exception
-            Constants.WriteLogFile(ex.ToString & " -- RespTollViolation")
-            Constants.WriteLogFile(" ------ Error in data: " & xmlDoc.OuterXml)
-        End Try
-        Return False
+        Return ResponsePay.VerifyResponse(xmlDoc, "RespTollViolation")
     End Function
 
 End Class
