@@ -14,13 +14,14 @@ Public Class Constants
     Protected Friend Shared ConfigFile As String = LocalBasePath
     Protected Friend Shared DatetimeFrmt As String = "yyyy-MM-ddTHH:mm:ss"
     Protected Friend Shared CONNECTION_STRING As New ArrayList
+    Public Shared LogFolder As String = LocalBasePath & "Logs\"
     ''' <summary>
     ''' Creating DAL runs DALServer.New, which reads ConfigFile and fills CONNECTION_STRING(0).
-    ''' Those two fields must stay declared above this line, or they are still unset when it runs.
+    ''' Those two fields, and LogFolder for what it logs, must stay declared above this line, or
+    ''' they are still unset when it runs.
     ''' </summary>
     Public Shared DAL As New DALServer
     Private Shared ConfigData_25 As New Dictionary(Of String, String)
-    Public Shared LogFolder As String = LocalBasePath & "Logs\"
     Protected Shared PSNC As Integer = 0
 
     ''' <summary>

@@ -65,9 +65,9 @@ Public Class XmlDataProcess
     End Sub
 
     ''' <summary>
-    ''' The response is saved and the result recorded before the signature is checked, so both
-    ''' happen even when it fails. Returns True only for a verified signature, and any exception is
-    ''' logged and returns False.
+    ''' The response is saved before the signature is checked, so it is kept even when that fails;
+    ''' the result is recorded only for a verified signature. Returns True only then, and any
+    ''' exception is logged and returns False.
     ''' </summary>
     Public Shared Function VerifyXmlData(ByVal xmlDoc As XmlDocument, ByVal apiName As String, ByVal msgId As String, ByVal ts As Date, result As String, transId As String, errCode As String)
         Try
@@ -78,17 +78,16 @@ Public Class XmlDataProcess
             SaveXmlFile(Nothing, xmlDoc, xName)
             Constants.WriteLogFile(" ------------------ " & apiName & ": " & xName & ", " & result)
 
-            Constants.DAL.ExecuteSQL("etc_api_Resp_UpdateMsg", 0,
-                           Constants.DAL.GetSqlParam("@msgId", SqlDbType.VarChar, 50, msgId),
-                           Constants.DAL.GetSqlParam("@transId", SqlDbType.VarChar, 50, transId),
-                           Constants.DAL.GetSqlParam("@result", SqlDbType.VarChar, 50, result),
-                           Constants.DAL.GetSqlParam("@errCode", SqlDbType.VarChar, 50, errCode)
-            )
-
             If Not CheckSigningKey(xmlDoc) Then
                 Constants.WriteLogFile(" ------------------ " & apiName & ":" & xName & ", Invalid Signature Key.")
                 Return False
             Else
+                Constants.DAL.ExecuteSQL("etc_api_Resp_UpdateMsg", 0,
+                               Constants.DAL.GetSqlParam("@msgId", SqlDbType.VarChar, 50, msgId),
+                               Constants.DAL.GetSqlParam("@transId", SqlDbType.VarChar, 50, transId),
+                               Constants.DAL.GetSqlParam("@result", SqlDbType.VarChar, 50, result),
+                               Constants.DAL.GetSqlParam("@errCode", SqlDbType.VarChar, 50, errCode)
+                )
                 Return True
             End If
         Catch ex As Exception

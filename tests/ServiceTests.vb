@@ -46,7 +46,7 @@ Public Class SignatureTests
         Assert.Equal(HttpStatusCode.OK, Post("HeartbeatResponse", signed).StatusCode)
         Assert.Equal(HttpStatusCode.Unauthorized, Post("HeartbeatResponse", signed.Replace(msgId, altered)).StatusCode)
         Assert.Contains("TollplazaHbeatResp_20261216_" & altered & "_Resp, Invalid Signature Key.", LogFile())
-        Assert.Single(Rows("Messages", altered))
+        Assert.Empty(Rows("Messages", altered))
         For Each id As String In {msgId, altered}
             Assert.True(File.Exists(Path.Combine(Root, "src", "XmlFiles", "20261216", "TollplazaHbeatResp_20261216_" & id & "_Resp.txt")))
         Next
