@@ -21,17 +21,17 @@ Public Class Constants
     ''' they are still unset when it runs.
     ''' </summary>
     Public Shared DAL As New DALServer
-    Private Shared ConfigData_25 As New Dictionary(Of String, String)
+    Private Shared ConfigData As New Dictionary(Of String, String)
     Protected Shared PSNC As Integer = 0
 
     ''' <summary>
-    ''' Reads only what GetConfigData_25 has already cached. A missing or non-numeric value is
+    ''' Reads only what GetConfigData has already cached. A missing or non-numeric value is
     ''' logged and 300 seconds is used, which includes the first config load itself.
     ''' </summary>
     Public Shared ReadOnly Property GetSqlTimeout As Integer
         Get
             Try
-                Return ConfigData_25("Host_SQL_Timeout")
+                Return ConfigData("Host_SQL_Timeout")
             Catch ex As Exception
                 WriteLogFile(ex.ToString & " -- X0SQLTIM14")
             End Try
@@ -43,16 +43,16 @@ Public Class Constants
     ''' Any missing key reloads the whole table. Keys already cached keep their first value, and
     ''' duplicate ContentName rows keep the first row.
     ''' </summary>
-    Public Shared Function GetConfigData_25(ByVal keyName As String) As String
+    Public Shared Function GetConfigData(ByVal keyName As String) As String
         Try
 
-            If Not ConfigData_25.ContainsKey(keyName) Then
+            If Not ConfigData.ContainsKey(keyName) Then
                 WriteLogFile(" ---------- Get config data for ApiHostService")
                 Using ds As DataSet = DAL.QuerySQL("etc_GetApiHostServiceDetails", 0)
                     For Each dr As DataRow In ds.Tables(0).Rows
                         Try
-                            If Not ConfigData_25.ContainsKey(dr("ContentName")) Then
-                                ConfigData_25.Add(dr("ContentName"), dr("DataValue"))
+                            If Not ConfigData.ContainsKey(dr("ContentName")) Then
+                                ConfigData.Add(dr("ContentName"), dr("DataValue"))
                             End If
                         Catch ex As Exception
                             WriteLogFile(ex.ToString & " -- X0DECE014")
@@ -65,7 +65,7 @@ Public Class Constants
         End Try
         ' A key still absent after the reload throws KeyNotFoundException to the caller, because
         ' this line is outside the Try.
-        Return ConfigData_25(keyName)
+        Return ConfigData(keyName)
     End Function
 
 

@@ -110,7 +110,7 @@ Public Class XmlDataProcess
 
         ' The certificate file name comes from the config table and is resolved under the base
         ' directory.
-        Dim bankPublicKeyCer As String = Constants.ConfigFile & Constants.GetConfigData_25("Bank_Signed_Xml_Pbl_Cer_Name_Host")
+        Dim bankPublicKeyCer As String = Constants.ConfigFile & Constants.GetConfigData("Bank_Signed_Xml_Pbl_Cer_Name_Host")
 
         Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(bankPublicKeyCer, CStr(4))
         ' The cast needs a certificate with an RSA key.
