@@ -97,7 +97,7 @@ Public Class etcController
 
     <HttpPost>
     <Route("etc/TollViolationResponse/10")>
-    Public Function Pos_TollViolationResponset(request As HttpRequestMessage) As HttpResponseMessage
+    Public Function Post_TollViolationResponse(request As HttpRequestMessage) As HttpResponseMessage
         Dim ok As Boolean = False
         Dim xmlDoc As New XmlDocument
         Try
@@ -114,7 +114,7 @@ Public Class etcController
     End Function
     <HttpPost>
     <Route("etc/GetExceptionResponse/10")>
-    Public Function Pos_GetExceptionResponse(request As HttpRequestMessage) As HttpResponseMessage
+    Public Function Post_GetExceptionResponse(request As HttpRequestMessage) As HttpResponseMessage
         Dim ok As Boolean = False
         Dim xmlDoc As New XmlDocument
         Try
@@ -132,7 +132,7 @@ Public Class etcController
     End Function
     <HttpPost>
     <Route("etc/SyncTime/10")>
-    Public Function Pos_SyncTimeResponse(request As HttpRequestMessage) As HttpResponseMessage
+    Public Function Post_SyncTimeResponse(request As HttpRequestMessage) As HttpResponseMessage
         Dim ok As Boolean = False
         Dim xmlDoc As New XmlDocument
         Try
