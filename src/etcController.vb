@@ -61,9 +61,9 @@ Public Class etcController
         Dim ok As Boolean = False
         Dim xmlDoc As New XmlDocument
         Try
-            ' AddressLogin only logs the caller's address and catches its own errors, so it cannot
-            ' make the request fail.
-            AddressLogin(request.Properties)
+            ' LogCallerAddress only logs the caller's address and catches its own errors, so it
+            ' cannot make the request fail.
+            LogCallerAddress(request.Properties)
             xmlDoc.Load(request.Content.ReadAsStreamAsync().Result)
             ok = etcPost.HeartbeatResponse.GetData(xmlDoc)
         Catch ex As Exception
@@ -81,7 +81,7 @@ Public Class etcController
         Dim ok As Boolean = False
         Dim xmlDoc As New XmlDocument
         Try
-            AddressLogin(request.Properties)
+            LogCallerAddress(request.Properties)
             xmlDoc.Load(request.Content.ReadAsStreamAsync().Result)
             ok = etcPost.QueryExceptionResponse.GetData(xmlDoc)
         Catch ex As Exception
@@ -118,7 +118,7 @@ Public Class etcController
         Dim ok As Boolean = False
         Dim xmlDoc As New XmlDocument
         Try
-            AddressLogin(request.Properties)
+            LogCallerAddress(request.Properties)
             xmlDoc.Load(request.Content.ReadAsStreamAsync().Result)
             ok = etcPost.GetExceptionResponse.GetData(xmlDoc)
         Catch ex As Exception
@@ -136,7 +136,7 @@ Public Class etcController
         Dim ok As Boolean = False
         Dim xmlDoc As New XmlDocument
         Try
-            AddressLogin(request.Properties)
+            LogCallerAddress(request.Properties)
             xmlDoc.Load(request.Content.ReadAsStreamAsync().Result)
             ' The body is only logged; no parser runs and nothing is stored.
             Constants.WriteLogFile("----SyncTime: " + xmlDoc.OuterXml())
@@ -156,7 +156,7 @@ Public Class etcController
     <Route("etc/PlazaName/10")>
     Public Function Get_PlazaNameResponse(request As HttpRequestMessage) As System.Web.Http.IHttpActionResult
         Try
-            AddressLogin(request.Properties)
+            LogCallerAddress(request.Properties)
             Constants.WriteLogFile(" ------------------ Plaza Name Requested.")
             ' The procedure gets no parameters. CStr of a DBNull result would throw and end in the
             ' catch below.
@@ -173,12 +173,12 @@ Public Class etcController
     ''' Reads the client address from the hosting HttpContext. When the MS_HttpContext key is
     ''' absent, for example outside IIS hosting, "Not found" is logged instead.
     ''' </summary>
-    Private Sub AddressLogin(ByVal prprt As IDictionary(Of String, Object))
+    Private Sub LogCallerAddress(ByVal properties As IDictionary(Of String, Object))
         Try
-            If prprt.ContainsKey("MS_HttpContext") Then
+            If properties.ContainsKey("MS_HttpContext") Then
                 ' TryCast gives Nothing for a different context type. The NullReferenceException
                 ' that follows is caught below and only logged.
-                Constants.WriteLogFile(" -- Server Ip:" + (TryCast(prprt("MS_HttpContext"), System.Web.HttpContextWrapper)).Request.UserHostAddress)
+                Constants.WriteLogFile(" -- Server Ip:" + (TryCast(properties("MS_HttpContext"), System.Web.HttpContextWrapper)).Request.UserHostAddress)
             Else
                 Constants.WriteLogFile(" -- Server Ip:Not found")
             End If
