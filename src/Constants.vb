@@ -145,6 +145,6 @@ Public Class Constants
         Return Convert.ToDateTime(dt).ToString(DatetimeFrmt)
     End Function
     Public Shared Function GetDateFolder(MyDate As Date) As String
-        Return Convert.ToString(MyDate.ToString("yyyyMMdd")) & "\"
+        Return MyDate.ToString("yyyyMMdd") & "\"
     End Function
 End Class

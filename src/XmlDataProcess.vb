@@ -112,7 +112,7 @@ Public Class XmlDataProcess
         ' directory.
         Dim bankPublicKeyCer As String = Constants.ConfigFile & Constants.GetConfigData("Bank_Signed_Xml_Pbl_Cer_Name_Host")
 
-        Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(bankPublicKeyCer, CStr(4))
+        Dim cert As New System.Security.Cryptography.X509Certificates.X509Certificate2(bankPublicKeyCer, "4")
         ' The cast needs a certificate with an RSA key.
         Dim publicKey As Security.Cryptography.RSACryptoServiceProvider = cert.PublicKey.Key
 

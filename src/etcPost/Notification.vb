@@ -44,7 +44,7 @@ Public Class Notification
             tollFareType = XmlDataProcess.GetValueFromSameNodes(VehicleDetails, "name", "FARETYPE")
             ' The procedure stores the notification and returns the row that supplies api_Time,
             ' CCHPlazaCode and api_MsgId for the reply. An empty result throws at Rows(0).
-            Using dt As DataSet = Constants.DAL.QuerySQL("etc_api_Resp_Notification", 0,
+            Using ds As DataSet = Constants.DAL.QuerySQL("etc_api_Resp_Notification", 0,
                                             Constants.DAL.GetSqlParam("@msgId", SqlDbType.VarChar, 50, msgId),
                                             Constants.DAL.GetSqlParam("@transId", SqlDbType.VarChar, 50, transId),
                                             Constants.DAL.GetSqlParam("@result", SqlDbType.VarChar, 50, result),
@@ -56,7 +56,7 @@ Public Class Notification
                                             Constants.DAL.GetSqlParam("@FARETYPE", SqlDbType.VarChar, 50, tollFareType))
 
                 ''Reply with pending list
-                With dt.Tables(0).Rows(0)
+                With ds.Tables(0).Rows(0)
                     Dim respDoc As XDocument = New XDocument(New XDeclaration("1.0", "UTF-8", Nothing))
                     ' The explicit xmlns attribute binds the etc prefix to the schema namespace,
                     ' so the root serializes as etc:ReqListParticipant.
